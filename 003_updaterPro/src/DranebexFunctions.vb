@@ -779,6 +779,39 @@ Public Class DranebexFunctions
 
     End Function
 
+    ''' <summary>
+    ''' Sizes value to hold the key and sets length to the number of words read.
+    ''' </summary>
+    Public Function testEngineReadKey(ByVal key As UShort, ByRef value As UShort(), ByRef length As UShort) As Boolean
+
+        If testEngineHandle = Nothing Then
+            Return False
+        End If
+
+        ReDim value(254)
+        If TestEngine.psRead(testEngineHandle, key, 0, value.Length, value, length) = 1 Then
+            ReDim Preserve value(length - 1)
+            Return True
+        Else
+            Return False
+        End If
+
+    End Function
+
+    Public Function testEngineWriteKey(ByVal key As UShort, ByVal value As UShort()) As Boolean
+
+        If testEngineHandle = Nothing Then
+            Return False
+        End If
+
+        If TestEngine.psWrite(testEngineHandle, key, 0, value.Length, value) = 1 Then
+            Return True
+        Else
+            Return False
+        End If
+
+    End Function
+
     Public Function testEngineFactoryRestoreRomKeys() As Boolean
         Dim results As Integer
         testEngineFactoryRestoreRomKeys = False

@@ -185,9 +185,9 @@ Public Class Form1
         End Try
 
         If (PassoPasso <> PassoPasso_t.ExitOk) Then
-            ' The form is already closing, so the main updater is launched without forcing an
-            ' exit.
-            launchBtUpdaterProAndExit("2", False)
+            ' The close can come from inside the update's own DoEvents loops, which would go on
+            ' and hand the main updater a second result, so the process ends here.
+            launchBtUpdaterProAndExit("2")
         End If
 
     End Sub
@@ -565,11 +565,6 @@ Public Class Form1
 
                                 Dim b1 As Boolean = True
 
-                                If (dranebex.testEngineWriteFirmwareData(fwNewFlashDfuDate) = False) Then
-                                    b1 = False
-                                End If
-
-
                                 If (dranebex.testEngineWriteDefaultFriendlyName(fwNewFlashDfuDate) = False) Then
                                     b1 = False
                                 End If
@@ -600,6 +595,12 @@ Public Class Form1
                                 keyIndexes.Add(669)
                                 keyIndexes.Add(670)
                                 If (dranebex.testEngineDeleteKeys(keyIndexes) = False) Then
+                                    b1 = False
+                                End If
+
+                                ' USR6 (656) is among the keys cleared above, so the firmware date is
+                                ' written after them.
+                                If (dranebex.testEngineWriteFirmwareData(fwNewFlashDfuDate) = False) Then
                                     b1 = False
                                 End If
 

@@ -59,7 +59,7 @@ namespace DFUUpdateConsole
 					int from = image.Length * Math.Max( percent - 10, 0 ) / 100;
 					target.Write( image, from, image.Length * percent / 100 - from );
 					File.AppendAllText( logFile, percent + "\r" );
-					Thread.Sleep( 100 );
+					Thread.Sleep( 300 );
 				}
 			}
 			File.AppendAllText( logFile, "Finished\n" );

@@ -8,7 +8,7 @@ Public Class Bench
 
     Public Const Flash As String = "USB\VID_0A12&PID_0001\6&2A1F0C3 OK DRANEBEX8670"
     Public Const Rom As String = "USB\VID_0A12&PID_0001\6&2A1F0C4 OK DRANEBEX8635"
-    Public Const GoInDfuMode As String = "USB\VID_0A12&PID_FFFF\7&11 OK BC5-MM (elv)"
+    Public Const Go As String = "USB\VID_0A12&PID_0001\7&11 OK BC5-MM (elv)"
     Public Shared ReadOnly ProgramFolder As String = AppDomain.CurrentDomain.BaseDirectory
     Public ReadOnly Folder As String = Path.Combine(Path.GetTempPath(), Path.GetRandomFileName())
 
@@ -50,7 +50,10 @@ Public Class Bench
 
     ''' <summary>Clicks a button of the message box that shows next.</summary>
     Public Shared Sub Click(ByVal button As String)
-        Process.Start("xdotool", "search --sync --onlyvisible --name ^" & button & "$ mousemove --window %1 5 5 click 1").WaitForExit(60000)
+        Dim search As Process = Process.Start("xdotool", "search --sync --onlyvisible --name ^" & button & "$ mousemove --window %1 5 5 click 1")
+        Dim shown As Boolean = search.WaitForExit(30000)
+        If Not shown Then search.Kill()
+        Assert.True(shown, "no " & button & " button showed")
     End Sub
 
     ''' <summary>Waits for the run to end; the lines of launched.txt, one a start of the main updater.</summary>

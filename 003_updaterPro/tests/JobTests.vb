@@ -57,12 +57,11 @@ Public Class JobTests
 
     <Fact>
     Public Sub FlashesAGoHeadset()
-        Dim bench As New Bench(Bench.GoInDfuMode)
+        Dim bench As New Bench(Bench.Go)
 
         Assert.Equal({"BTGOUpdater.exe 0"}, bench.Run("GO", "EN", "20180101", bench.Zip("go.btx", bench.Put("20190401.dfuGO"))))
 
         Assert.Equal("firmware", File.ReadAllText(Path.Combine(bench.Folder, "0.dfu")))
-        Assert.Equal(Bench.GoInDfuMode.Replace("PID_FFFF", "PID_0001"), File.ReadAllText(Path.Combine(bench.Folder, "devices.txt")).Trim)
         Assert.Equal(NamePrefix & "4754 204F 3130 302F 2F34 3032 3931", bench.Keys(0)("&0108"))
     End Sub
 

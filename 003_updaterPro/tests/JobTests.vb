@@ -80,15 +80,15 @@ Public Class JobTests
     <InlineData("NEXTPRO", "20200101", "20190315.dfuNEXTPRO", "OK")>
     <InlineData("BACKDOOR", "20200101", "20190315.dfuNEXTPRO", "No OK")>
     <InlineData("NEXTPRO", "20190315", "20190315.dfuNEXTPRO", "No OK")>
-    Public Sub RefusesAPackage(ByVal type As String, ByVal fwDate As String, ByVal file As String, ByVal answers As String)
+    Public Sub RefusesAPackage(ByVal type As String, ByVal fwDate As String, ByVal packaged As String, ByVal answers As String)
         Dim bench As New Bench(Bench.Flash)
-        Dim run As Process = bench.Start(type, "EN", fwDate, bench.Zip("fw.zip", bench.Put(file)))
+        Dim run As Process = bench.Start(type, "EN", fwDate, bench.Zip("fw.zip", bench.Put(packaged)))
         For Each button As String In answers.Split(" "c)
             Bench.Click(button)
         Next
 
         Assert.Equal({"BTPROUpdater.exe 1"}, bench.Launched(run))
-        Assert.False(IO.File.Exists(Path.Combine(bench.Folder, "0.dfu")))
+        Assert.False(File.Exists(Path.Combine(bench.Folder, "0.dfu")))
     End Sub
 
     <Theory>
@@ -123,9 +123,9 @@ Public Class JobTests
         Dim bench As New Bench(Bench.Flash)
         bench.SetKeys(0, "&0108 = 0D00")
         Dim consoleLog As String = Path.Combine(Bench.ProgramFolder, "temp", "20190315.txt")
-        IO.File.Delete(consoleLog)
+        File.Delete(consoleLog)
         Dim run As Process = bench.Start("NEXTPRO", "EN", "20180101", bench.Zip("fw.zip", bench.Put("20190315.dfuNEXTPRO")))
-        Do Until IO.File.Exists(consoleLog) AndAlso IO.File.ReadAllText(consoleLog).Contains("Download")
+        Do Until File.Exists(consoleLog) AndAlso File.ReadAllText(consoleLog).Contains("Download")
             Threading.Thread.Sleep(100)
         Loop
         Dim search As Process = Process.Start(New ProcessStartInfo("xdotool", "search --onlyvisible --name ^Zaldetia") With {.UseShellExecute = False, .RedirectStandardOutput = True})
@@ -140,27 +140,27 @@ Public Class JobTests
 
         Assert.Equal({"BTPROUpdater.exe 2"}, bench.Launched(run))
         Threading.Thread.Sleep(3000)
-        Assert.Equal(1, IO.File.ReadAllLines(Path.Combine(bench.Folder, "launched.txt")).Length)
+        Assert.Equal(1, File.ReadAllLines(Path.Combine(bench.Folder, "launched.txt")).Length)
     End Sub
 
     <Fact>
     Public Sub KeepsTheLogFileOfConfigIniWhileItExists()
         Dim bench As New Bench()
         Dim ownLog As String = Path.Combine(bench.Folder, "own.log")
-        IO.File.WriteAllText(ownLog, "")
-        IO.File.WriteAllText(Path.Combine(Bench.ProgramFolder, "config.ini"), "[General]" & vbLf & "LogFile = " & ownLog & vbLf)
+        File.WriteAllText(ownLog, "")
+        File.WriteAllText(Path.Combine(Bench.ProgramFolder, "config.ini"), "[General]" & vbLf & "LogFile = " & ownLog & vbLf)
         Dim run As Process = bench.Start()
         Bench.Click("OK")
         bench.Launched(run)
-        Assert.Contains("Update started", IO.File.ReadAllText(ownLog))
+        Assert.Contains("Update started", File.ReadAllText(ownLog))
 
-        IO.File.Delete(ownLog)
-        IO.File.Delete(Path.Combine(Bench.ProgramFolder, "log.txt"))
+        File.Delete(ownLog)
+        File.Delete(Path.Combine(Bench.ProgramFolder, "log.txt"))
         run = bench.Start()
         Bench.Click("OK")
         bench.Launched(run)
-        Assert.Contains("Update started", IO.File.ReadAllText(Path.Combine(Bench.ProgramFolder, "log.txt")))
-        Assert.Contains("\log.txt", IO.File.ReadAllText(Path.Combine(Bench.ProgramFolder, "config.ini")))
+        Assert.Contains("Update started", File.ReadAllText(Path.Combine(Bench.ProgramFolder, "log.txt")))
+        Assert.Contains("\log.txt", File.ReadAllText(Path.Combine(Bench.ProgramFolder, "config.ini")))
     End Sub
 
 End Class

@@ -28,17 +28,19 @@ Public Class Bench
 
     ''' <summary>Writes a file of a package; its path.</summary>
     Public Function Put(ByVal name As String, Optional ByVal text As String = "firmware") As String
-        File.WriteAllText(Path.Combine(Folder, "pkg", name), text)
-        Return Path.Combine(Folder, "pkg", name)
+        Dim file As String = Path.Combine(Folder, "pkg", name)
+        IO.File.WriteAllText(file, text)
+        Return file
     End Function
 
     ''' <summary>Zips files into a package; its path.</summary>
     Public Function Zip(ByVal name As String, ParamArray files As String()) As String
+        Dim package As String = Path.Combine(Folder, "pkg", name)
         Using archive As New Ionic.Zip.ZipFile()
             archive.AddFiles(files, "")
-            archive.Save(Path.Combine(Folder, "pkg", name))
+            archive.Save(package)
         End Using
-        Return Path.Combine(Folder, "pkg", name)
+        Return package
     End Function
 
     Public Function Start(ParamArray args As String()) As Process

@@ -218,34 +218,35 @@ Public Class DranebexFunctions
         Try
             ' DeviceID is used as a prefix pattern via the trailing "%". Only
             ' ManagementException is caught here; other exceptions reach the caller.
-            Dim searchProcedure As New ManagementObjectSearcher("root\CIMV2", "SELECT * FROM Win32_PnPEntity WHERE DeviceID like '" & DeviceID & "%'")
-            Dim i As Integer = 0
+            Using searchProcedure As New ManagementObjectSearcher("root\CIMV2", "SELECT * FROM Win32_PnPEntity WHERE DeviceID like '" & DeviceID & "%'"), searchResult As ManagementObjectCollection = searchProcedure.Get
+                Dim i As Integer = 0
 
-            For Each rElement In searchProcedure.Get
-                Dim status As Boolean = False
-                Try
-                    status = rElement.Item("Status").ToString.ToUpperInvariant.Contains("ERROR")
-                Catch ex As Exception
-                    '.Status non presente: errore di installazione
-                    status = True
-                End Try
-                If status Then
-                    returnObj.Add(rElement)
-                    queryWMI = -1
-                    Exit For
-                Else
-                    returnObj.Add(rElement)
-                    i += 1
-                End If
-            Next
-            Select Case i
-                Case 0
-                    queryWMI = 0 'Driver non trovato
-                Case 1
-                    queryWMI = 1 'Driver trovato
-                Case Else
-                    queryWMI = 2
-            End Select
+                For Each rElement In searchResult
+                    Dim status As Boolean = False
+                    Try
+                        status = rElement.Item("Status").ToString.ToUpperInvariant.Contains("ERROR")
+                    Catch ex As Exception
+                        '.Status non presente: errore di installazione
+                        status = True
+                    End Try
+                    If status Then
+                        returnObj.Add(rElement)
+                        queryWMI = -1
+                        Exit Function
+                    Else
+                        returnObj.Add(rElement)
+                        i += 1
+                    End If
+                Next
+                Select Case i
+                    Case 0
+                        queryWMI = 0 'Driver non trovato
+                    Case 1
+                        queryWMI = 1 'Driver trovato
+                    Case Else
+                        queryWMI = 2
+                End Select
+            End Using
         Catch TableException As ManagementException
             queryWMI = -2   ' ManagementException
         End Try
@@ -268,7 +269,7 @@ Public Class DranebexFunctions
         newFlashPsrFilePath = ""
 
         'Check file extension
-        If Path.GetExtension(filePath) <> ".btx" And Path.GetExtension(filePath) <> ".zip" Then
+        If Path.GetExtension(filePath).ToUpperInvariant <> ".BTX" And Path.GetExtension(filePath).ToUpperInvariant <> ".ZIP" Then
             retValue = checkDfuFileReturnCode.InvalidFileExtension
             Return False
         End If
@@ -302,9 +303,9 @@ Public Class DranebexFunctions
                         Case ".ZIP", ".BTX"
                             'Unzip file in temp directory
                             contentFromZipfile = tempArray(0)
-                            Dim zipToUnpack As ZipFile = New ZipFile(contentFromZipfile)
-                            zipToUnpack.ExtractAll(tempDir)
-                            zipToUnpack.Dispose()
+                            Using zipToUnpack As ZipFile = New ZipFile(contentFromZipfile)
+                                zipToUnpack.ExtractAll(tempDir)
+                            End Using
                             File.Delete(contentFromZipfile)
                         Case ".DFUX1PRO", ".DFUX2PRO", ".DFUNEXTPRO", ".DFUGO"
                             dfuFilePath = tempArray(0)

@@ -398,8 +398,12 @@ Public Class Form1
 
                                 If (elapsedTime.TotalSeconds > watchDogExpired) Then
                                     ' Kill is called on every poll after expiry until the process
-                                    ' reports that it has exited.
-                                    Me.DFUproc.Kill()
+                                    ' reports that it has exited. A Kill that finds it still
+                                    ' terminating throws, and is tried again on the next poll.
+                                    Try
+                                        Me.DFUproc.Kill()
+                                    Catch ex As Exception
+                                    End Try
                                 End If
 
                                 Try
@@ -546,7 +550,6 @@ Public Class Form1
                             End If
 
                             PassoPasso = PassoPasso_t.ExitOk
-                            retParam = "0"
                         End If
 
                     Else

@@ -66,6 +66,16 @@ Public Class JobTests
     End Sub
 
     <Fact>
+    Public Sub GoHeadsetWhoseNameCannotBeWrittenGivesOne()
+        ' The console flashes the first device in DFU mode; the GO headset stays in DFU mode, where
+        ' no engine opens to write its name.
+        Dim bench As New Bench(Bench.Flash.Replace("PID_0001", "PID_FFFF"), Bench.Go.Replace("PID_0001", "PID_FFFF"))
+
+        Assert.Equal({"BTGOUpdater.exe 1"}, bench.Run("GO", "EN", "20180101", bench.Zip("go.btx", bench.Put("20190401.dfuGO"))))
+        Assert.False(File.Exists(Path.Combine(bench.Folder, "1.psr")))
+    End Sub
+
+    <Fact>
     Public Sub DetachesAndReattaches()
         Dim bench As New Bench(Bench.Flash)
         Dim watch As Stopwatch = Stopwatch.StartNew

@@ -38,7 +38,12 @@ namespace System.Management
 		}
 	}
 
-	public class ManagementObjectSearcher
+	public class ManagementObjectCollection : List<ManagementObject>, IDisposable
+	{
+		public void Dispose() { }
+	}
+
+	public class ManagementObjectSearcher : IDisposable
 	{
 		private readonly string query;
 
@@ -47,14 +52,14 @@ namespace System.Management
 			this.query = query;
 		}
 
-		public List<ManagementObject> Get()
+		public ManagementObjectCollection Get()
 		{
 			Match match = Regex.Match( query, @"^SELECT \* FROM Win32_PnPEntity WHERE DeviceID like '(.*)%'$", RegexOptions.IgnoreCase );
 			if( !match.Success )
 				throw new ManagementException( "Invalid query" );
 			// In a WQL string "\\" is one backslash.
 			string prefix = match.Groups[1].Value.Replace( @"\\", @"\" );
-			List<ManagementObject> result = new List<ManagementObject>();
+			ManagementObjectCollection result = new ManagementObjectCollection();
 			string bench = Environment.GetEnvironmentVariable( "DRANEBEX_BENCH" );
 			string devices = Path.Combine( bench ?? "", "devices.txt" );
 			if( string.IsNullOrEmpty( bench ) || !File.Exists( devices ) )
@@ -67,5 +72,7 @@ namespace System.Management
 			}
 			return result;
 		}
+
+		public void Dispose() { }
 	}
 }

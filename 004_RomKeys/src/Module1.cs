@@ -2,17 +2,13 @@ using System;
 using System.Collections.Generic;
 using System.IO;
 using Microsoft.VisualBasic;
-using Microsoft.VisualBasic.CompilerServices;
 
 namespace RomKeys
 {
-	// Module
 	internal static class Module1
 	{
-		// Fields
 		private static DranebexFunctions dranebex = new DranebexFunctions();
 
-		// Methods
 		[STAThread]
 		public static void Main()
 		{
@@ -21,8 +17,7 @@ namespace RomKeys
 			// are recognized, the last one wins. Command 0 means none matched.
 			foreach( string argument in My.MyProject.Application.CommandLineArgs )
 			{
-				string texto = argument.ToUpperInvariant();
-				switch( texto )
+				switch( argument.ToUpperInvariant() )
 				{
 					case "READ_A2DP":
 						command = 1;
@@ -61,59 +56,53 @@ namespace RomKeys
 			// recognized.
 			if( ( command != 0 ) && dranebex.waitForRomDevice() )
 			{
-				ushort[] testWriteKeyValue;
+				ushort[] keyValue;
 				switch( command )
 				{
 					case 1:
 						{
-							testWriteKeyValue = new ushort[1];
+							keyValue = new ushort[1];
 							ushort keyLength = 0;
 							// The array is passed by ref and keyLength receives the number of
 							// words read; the loop below relies on the array holding at least that
 							// many entries.
-							dranebex.testEngineReadKey( 0x299, ref testWriteKeyValue, ref keyLength );
-							string testStr = "";
+							dranebex.testEngineReadKey( DranebexFunctions.USR15, ref keyValue, ref keyLength );
+							string keyText = "";
 							if( keyLength != 0 )
 							{
-								int lastIndex = keyLength - 1;
-								int index = 0;
-								while( index <= lastIndex )
+								for( int index = 0; index < keyLength; index++ )
 								{
-									testStr = testStr + testWriteKeyValue[index].ToString( "X4" ) + " ";
-									index++;
+									keyText = keyText + keyValue[index].ToString( "X4" ) + " ";
 								}
 								// This drops the trailing space and ends the line; for example,
 								// words 0x0102 and 0x0A0B give "0102 0A0B\r\n".
-								testStr = testStr.Remove( testStr.Length - 1, 1 ) + "\r\n";
+								keyText = keyText.Remove( keyText.Length - 1, 1 ) + "\r\n";
 							}
-							File.WriteAllText( resultFolder + @"\RomKeysResult.txt", testStr );
+							File.WriteAllText( resultFolder + @"\RomKeysResult.txt", keyText );
 							break;
 						}
 					case 2:
 						{
-							testWriteKeyValue = new ushort[1];
+							keyValue = new ushort[1];
 							ushort keyLength = 0;
-							dranebex.testEngineReadKey( 0x29a, ref testWriteKeyValue, ref keyLength );
-							string testStr = "";
+							dranebex.testEngineReadKey( DranebexFunctions.USR16, ref keyValue, ref keyLength );
+							string keyText = "";
 							if( keyLength != 0 )
 							{
-								int lastIndex = keyLength - 1;
-								int index = 0;
-								while( index <= lastIndex )
+								for( int index = 0; index < keyLength; index++ )
 								{
-									testStr = testStr + testWriteKeyValue[index].ToString( "X4" ) + " ";
-									index++;
+									keyText = keyText + keyValue[index].ToString( "X4" ) + " ";
 								}
-								testStr = testStr.Remove( testStr.Length - 1, 1 ) + "\r\n";
+								keyText = keyText.Remove( keyText.Length - 1, 1 ) + "\r\n";
 							}
-							File.WriteAllText( resultFolder + @"\RomKeysResult.txt", testStr );
+							File.WriteAllText( resultFolder + @"\RomKeysResult.txt", keyText );
 							break;
 						}
 					case 3:
 						{
 							// This differs from the A2DP_OFF value only in its last word.
-							testWriteKeyValue = new ushort[] { 0x9330, 0x2c40, 0x9e7, 0x917, 0x3e40, 0x1619 };
-							dranebex.testEngineWriteKey( 0x299, testWriteKeyValue );
+							keyValue = new ushort[] { 0x9330, 0x2c40, 0x9e7, 0x917, 0x3e40, 0x1619 };
+							dranebex.testEngineWriteKey( DranebexFunctions.USR15, keyValue );
 							// Write commands leave the result file empty, so no earlier read
 							// output remains in it.
 							File.WriteAllText( resultFolder + @"\RomKeysResult.txt", "" );
@@ -121,8 +110,8 @@ namespace RomKeys
 						}
 					case 4:
 						{
-							testWriteKeyValue = new ushort[] { 0x9330, 0x2c40, 0x9e7, 0x917, 0x3e40, 0x16f9 };
-							dranebex.testEngineWriteKey( 0x299, testWriteKeyValue );
+							keyValue = new ushort[] { 0x9330, 0x2c40, 0x9e7, 0x917, 0x3e40, 0x16f9 };
+							dranebex.testEngineWriteKey( DranebexFunctions.USR15, keyValue );
 							File.WriteAllText( resultFolder + @"\RomKeysResult.txt", "" );
 							break;
 						}
@@ -130,49 +119,45 @@ namespace RomKeys
 						{
 							// The three RIDABKG values differ only in their second and thirtieth
 							// words.
-							testWriteKeyValue = new ushort[] { 0x1000, 0xc0b, 0x1000, 0x100f, 0x3104, 0x302, 0x4204, 0x403, 0x5304, 0x504, 0x6404, 0x605, 0x7504, 0x706, 0x8604, 0x807, 0x9704, 0x908, 0xa804, 0xa09, 0xb904, 0xb0a, 0xca04, 0xc0b, 0xdb04, 0xd0c, 0xec04, 0xe0d, 0xfe00, 0xc0b, 0xfe00, 0x100f };
-							dranebex.testEngineWriteKey( 0x29a, testWriteKeyValue );
+							keyValue = new ushort[] { 0x1000, 0xc0b, 0x1000, 0x100f, 0x3104, 0x302, 0x4204, 0x403, 0x5304, 0x504, 0x6404, 0x605, 0x7504, 0x706, 0x8604, 0x807, 0x9704, 0x908, 0xa804, 0xa09, 0xb904, 0xb0a, 0xca04, 0xc0b, 0xdb04, 0xd0c, 0xec04, 0xe0d, 0xfe00, 0xc0b, 0xfe00, 0x100f };
+							dranebex.testEngineWriteKey( DranebexFunctions.USR16, keyValue );
 							File.WriteAllText( resultFolder + @"\RomKeysResult.txt", "" );
 							break;
 						}
 					case 6:
 						{
-							testWriteKeyValue = new ushort[] { 0x1000, 0x908, 0x1000, 0x100f, 0x3104, 0x302, 0x4204, 0x403, 0x5304, 0x504, 0x6404, 0x605, 0x7504, 0x706, 0x8604, 0x807, 0x9704, 0x908, 0xa804, 0xa09, 0xb904, 0xb0a, 0xca04, 0xc0b, 0xdb04, 0xd0c, 0xec04, 0xe0d, 0xfe00, 0x908, 0xfe00, 0x100f };
-							dranebex.testEngineWriteKey( 0x29a, testWriteKeyValue );
+							keyValue = new ushort[] { 0x1000, 0x908, 0x1000, 0x100f, 0x3104, 0x302, 0x4204, 0x403, 0x5304, 0x504, 0x6404, 0x605, 0x7504, 0x706, 0x8604, 0x807, 0x9704, 0x908, 0xa804, 0xa09, 0xb904, 0xb0a, 0xca04, 0xc0b, 0xdb04, 0xd0c, 0xec04, 0xe0d, 0xfe00, 0x908, 0xfe00, 0x100f };
+							dranebex.testEngineWriteKey( DranebexFunctions.USR16, keyValue );
 							File.WriteAllText( resultFolder + @"\RomKeysResult.txt", "" );
 							break;
 						}
 					case 7:
 						{
-							testWriteKeyValue = new ushort[] { 0x1000, 0x100f, 0x1000, 0x100f, 0x3104, 0x302, 0x4204, 0x403, 0x5304, 0x504, 0x6404, 0x605, 0x7504, 0x706, 0x8604, 0x807, 0x9704, 0x908, 0xa804, 0xa09, 0xb904, 0xb0a, 0xca04, 0xc0b, 0xdb04, 0xd0c, 0xec04, 0xe0d, 0xfe00, 0x100f, 0xfe00, 0x100f };
-							dranebex.testEngineWriteKey( 0x29a, testWriteKeyValue );
+							keyValue = new ushort[] { 0x1000, 0x100f, 0x1000, 0x100f, 0x3104, 0x302, 0x4204, 0x403, 0x5304, 0x504, 0x6404, 0x605, 0x7504, 0x706, 0x8604, 0x807, 0x9704, 0x908, 0xa804, 0xa09, 0xb904, 0xb0a, 0xca04, 0xc0b, 0xdb04, 0xd0c, 0xec04, 0xe0d, 0xfe00, 0x100f, 0xfe00, 0x100f };
+							dranebex.testEngineWriteKey( DranebexFunctions.USR16, keyValue );
 							File.WriteAllText( resultFolder + @"\RomKeysResult.txt", "" );
 							break;
 						}
 					case 8:
 						{
-							testWriteKeyValue = new ushort[1];
+							keyValue = new ushort[1];
 							ushort keyLength = 0;
-							dranebex.testEngineReadKey( 0x108, ref testWriteKeyValue, ref keyLength );
-							string testStr = "";
+							dranebex.testEngineReadKey( DranebexFunctions.FRIENDLY_NAME, ref keyValue, ref keyLength );
+							string keyText = "";
 							string romVersion = "";
 							if( keyLength != 0 )
 							{
-								int lastIndex = keyLength - 1;
-								int index = 0;
-								while( index <= lastIndex )
+								for( int index = 0; index < keyLength; index++ )
 								{
-									testStr = testStr + testWriteKeyValue[index].ToString( "X4" ) + " ";
-									index++;
+									keyText = keyText + keyValue[index].ToString( "X4" ) + " ";
 								}
-								testStr = testStr.Remove( testStr.Length - 1, 1 ) + "\r\n";
-                                char[] separator = new char[] { ' ' };
-								foreach( string word in testStr.Split( separator ) )
+								keyText = keyText.Remove( keyText.Length - 1, 1 ) + "\r\n";
+								foreach( string word in keyText.Split( ' ' ) )
 								{
 									// Each word is four hex digits, and the low byte's character
 									// comes before the high byte's. For example, "3130" adds
 									// character 0x30 and then character 0x31.
-									romVersion = (romVersion + Conversions.ToString( Strings.Chr( Convert.ToInt16( word.Substring( 2, 2 ), 0x10 ) ) ) + Conversions.ToString(Strings.Chr(Convert.ToInt16(word.Substring(0, 2), 0x10))));
+									romVersion = romVersion + Strings.Chr( Convert.ToInt16( word.Substring( 2, 2 ), 16 ) ) + Strings.Chr( Convert.ToInt16( word.Substring( 0, 2 ), 16 ) );
 								}
 							}
 							File.WriteAllText( resultFolder + @"\RomKeysResult.txt", romVersion );

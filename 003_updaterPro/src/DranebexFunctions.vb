@@ -138,7 +138,7 @@ Public Class DranebexFunctions
 
         tempHandle = TestEngine.openTestEngine(TestEngine.TE_ENGINE.TE_ENGINE_BTUSB, transDescr, 115200, 1000, 2000)
 
-        If CUInt(tempHandle) <> 0 Then
+        If tempHandle <> 0 Then
             testEngineHandle = tempHandle
             Return True
         Else
@@ -247,7 +247,7 @@ Public Class DranebexFunctions
                         queryWMI = 2
                 End Select
             End Using
-        Catch TableException As ManagementException
+        Catch ex As ManagementException
             queryWMI = -2   ' ManagementException
         End Try
     End Function
@@ -264,7 +264,7 @@ Public Class DranebexFunctions
 
         Dim tempArray As String()
         Dim contentFromZipfile, dfuFilePath, psrFilePath As String
-        Dim thereIsNewFirmware, retryUnzip As Boolean
+        Dim thereIsNewFirmware As Boolean
         Dim index As Integer
         newFlashPsrFilePath = ""
 
@@ -290,7 +290,6 @@ Public Class DranebexFunctions
         thereIsNewFirmware = False
         dfuFilePath = ""
         psrFilePath = ""
-        retryUnzip = True
 
         ' Each pass with a single archive unpacks it and deletes it, so archives nested up to
         ' about nine levels deep are handled. Only top-level files are listed, so an archive
@@ -601,7 +600,7 @@ Public Class DranebexFunctions
     End Function
 
     Public Function testEngineWriteDefaultFriendlyName(Optional ByVal fwDate As Date? = Nothing) As Boolean
-        Dim traps As UShort
+        Dim keyLength As UShort
         Dim programKey As UShort()
         Dim i, setResult As Integer
 
@@ -613,7 +612,7 @@ Public Class DranebexFunctions
         i = 0
         ' The first word's high byte selects the model. Any other value returns False without
         ' writing.
-        If TestEngine.psRead(testEngineHandle, FRIENDLY_NAME, 0, programKey.Length, programKey, traps) = 1 Then
+        If TestEngine.psRead(testEngineHandle, FRIENDLY_NAME, 0, programKey.Length, programKey, keyLength) = 1 Then
             Dim btversion As Integer = (programKey(0) And &HFF00) >> 8
             Dim stringkey As String = "Zaldetia BT"
 
@@ -630,7 +629,7 @@ Public Class DranebexFunctions
             If Not fwDate.HasValue Then
                 ' This reads into the same buffer, overwriting the name words that were
                 ' already used. If the read fails, the name gets no date.
-                If TestEngine.psRead(testEngineHandle, USR6, 0, programKey.Length, programKey, traps) = 1 Then
+                If TestEngine.psRead(testEngineHandle, USR6, 0, programKey.Length, programKey, keyLength) = 1 Then
                     ' The BCD words print back as their digits in hex. Day 05 month 03 is
                     ' stored as &H0503, giving "0503".
                     Dim tempDateString As String = programKey(0).ToString("X4") & programKey(1).ToString("X4")
@@ -651,11 +650,11 @@ Public Class DranebexFunctions
             ' words.
             For i = 0 To programKey.Length - 1
                 If programKey(i) = 0 Then
-                    traps = CUShort(i)
+                    keyLength = CUShort(i)
                     Exit For
                 End If
             Next
-            setResult = TestEngine.psWrite(testEngineHandle, FRIENDLY_NAME, 0, traps, programKey)
+            setResult = TestEngine.psWrite(testEngineHandle, FRIENDLY_NAME, 0, keyLength, programKey)
         End If
         ' setResult stays 0 when the name key cannot be read.
         If setResult = 1 Then
@@ -668,7 +667,7 @@ Public Class DranebexFunctions
 
     Public Function testEngineWriteDefaultFriendlyNameForBtGo(Optional ByVal fwDate As Date? = Nothing) As Boolean
         Dim programKey(29) As UShort
-        Dim traps As UShort
+        Dim keyLength As UShort
         Dim i As Integer
         Dim stringkey As String = "Zaldetia BTGO"
         Dim setResult As Integer = 0
@@ -685,11 +684,11 @@ Public Class DranebexFunctions
         ' written.
         For i = 0 To programKey.Length - 1
             If programKey(i) = 0 Then
-                traps = CUShort(i)
+                keyLength = CUShort(i)
                 Exit For
             End If
         Next
-        setResult = TestEngine.psWrite(testEngineHandle, FRIENDLY_NAME, 0, traps, programKey)
+        setResult = TestEngine.psWrite(testEngineHandle, FRIENDLY_NAME, 0, keyLength, programKey)
         If setResult = 1 Then
             Return True
         Else
@@ -699,29 +698,28 @@ Public Class DranebexFunctions
     End Function
 
     ''' <summary>
-    ''' Key 439 is &amp;H1B7 (AUDIO_OUTPUT_GAIN) and key 440 is &amp;H1B8 (AUDIO_INPUT_GAIN).
     ''' The results are combined with bitwise And, so any write returning 0 makes the result
     ''' False. If the read fails, only the input gain is written.
     ''' </summary>
     Public Function testEngineWriteDefaultVolumeESensibilita() As Boolean
         Dim results As Integer = 1
-        Dim traps As UShort
+        Dim keyLength As UShort
         Dim programKey(0) As UShort
 
-        If TestEngine.psRead(testEngineHandle, 439, 0, programKey.Length, programKey, traps) = 1 Then
+        If TestEngine.psRead(testEngineHandle, AUDIO_OUTPUT_GAIN, 0, programKey.Length, programKey, keyLength) = 1 Then
             ' The three listed values are all written as 55. Any other value is written as 6.
             If programKey(0) = 39 Or programKey(0) = 55 Or programKey(0) = 71 Then
                 programKey(0) = 55
             Else
                 programKey(0) = 6
             End If
-            results = results And TestEngine.psWrite(testEngineHandle, 439, 0, programKey.Length, programKey)
+            results = results And TestEngine.psWrite(testEngineHandle, AUDIO_OUTPUT_GAIN, 0, programKey.Length, programKey)
         End If
 
 
         programKey(0) = 3
 
-        results = results And TestEngine.psWrite(testEngineHandle, 440, 0, programKey.Length, programKey)
+        results = results And TestEngine.psWrite(testEngineHandle, AUDIO_INPUT_GAIN, 0, programKey.Length, programKey)
 
 
         Return results
@@ -874,7 +872,7 @@ Public Class DranebexFunctions
         For i As Integer = 0 To 3
             raw(i) = CByte(value Mod 10)
             value \= 10
-            raw(i) = CByte(CUInt(raw(i)) Or CUInt(value Mod 10) << 4)
+            raw(i) = CByte(raw(i) Or (value Mod 10) << 4)
             value \= 10
         Next
 

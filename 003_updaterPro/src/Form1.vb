@@ -345,35 +345,33 @@ Public Class Form1
 
 
                             Dim pathFolder As String = Constants.runPath & "\DRANEBEX"
-                            ' This local name hides the Process field. Me.DFUproc is the process
-                            ' that is started and polled.
-                            Dim DFUproc As New ProcessStartInfo(pathFolder & "\DFUUpdateConsole.exe")
-                            DFUproc.WorkingDirectory = pathFolder
+                            Dim DFUprocStartInfo As New ProcessStartInfo(pathFolder & "\DFUUpdateConsole.exe")
+                            DFUprocStartInfo.WorkingDirectory = pathFolder
 
                             If (bLoop8dot3 = False) Then
                                 ' The console's log path is the firmware path with its extension
                                 ' replaced by ".txt", e.g. "fw.dfu" becomes "fw.txt". The polling
                                 ' loop below reads the same path.
-                                DFUproc.Arguments = "--dwFile " & """" & fwFilePath & """" & " --logFile " & """" & fwFilePath.Replace(IO.Path.GetExtension(fwFilePath), ".txt") & """"
+                                DFUprocStartInfo.Arguments = "--dwFile " & """" & fwFilePath & """" & " --logFile " & """" & fwFilePath.Replace(IO.Path.GetExtension(fwFilePath), ".txt") & """"
                             Else
-                                DFUproc.Arguments = "--dwFile " & """" & fwFilePath8dot3.ToString & """" & " --logFile " & """" & fwFilePath8dot3.ToString.Replace(IO.Path.GetExtension(fwFilePath8dot3.ToString), ".txt") & """"
+                                DFUprocStartInfo.Arguments = "--dwFile " & """" & fwFilePath8dot3.ToString & """" & " --logFile " & """" & fwFilePath8dot3.ToString.Replace(IO.Path.GetExtension(fwFilePath8dot3.ToString), ".txt") & """"
                             End If
 
                             If (btType = DranebexFunctions.BtType_t.GO) Then
-                                DFUproc.Arguments = DFUproc.Arguments & " --btgo"
+                                DFUprocStartInfo.Arguments = DFUprocStartInfo.Arguments & " --btgo"
                             End If
-                            DFUproc.UseShellExecute = True
+                            DFUprocStartInfo.UseShellExecute = True
 
 
                             If (debugDfuEngine = False) Then
-                                DFUproc.CreateNoWindow = True
-                                DFUproc.WindowStyle = ProcessWindowStyle.Hidden
+                                DFUprocStartInfo.CreateNoWindow = True
+                                DFUprocStartInfo.WindowStyle = ProcessWindowStyle.Hidden
                             Else
-                                DFUproc.CreateNoWindow = False
-                                DFUproc.WindowStyle = ProcessWindowStyle.Normal
+                                DFUprocStartInfo.CreateNoWindow = False
+                                DFUprocStartInfo.WindowStyle = ProcessWindowStyle.Normal
                             End If
 
-                            Me.DFUproc.StartInfo = DFUproc
+                            Me.DFUproc.StartInfo = DFUprocStartInfo
 
                             ' The state is set before Start so that closing the form during the
                             ' download asks for confirmation.
@@ -381,7 +379,7 @@ Public Class Form1
 
                             Me.DFUproc.Start()
 
-                            myLog.Write("Launch: " & pathFolder & "\DFUUpdateConsole.exe" & " " & DFUproc.Arguments, MyLogClass.logType.INFO, True, True)
+                            myLog.Write("Launch: " & pathFolder & "\DFUUpdateConsole.exe" & " " & DFUprocStartInfo.Arguments, MyLogClass.logType.INFO, True, True)
 
                             ' This gives the console time to start before its log is polled.
                             Thread.Sleep(500)
@@ -530,9 +528,9 @@ Public Class Form1
                                 Label1.Text = Language.getLangStr(selectedLanguage, 21)
                                 Application.DoEvents()
 
-                                Dim bxx As Boolean = True
+                                Dim bNameWritten As Boolean = True
                                 If (dranebex.testEngineWriteDefaultFriendlyNameForBtGo(fwNewFlashDfuDate) = False) Then
-                                    bxx = False
+                                    bNameWritten = False
                                 End If
 
                                 dranebex.testEngineColdReset()
@@ -541,7 +539,7 @@ Public Class Form1
 
                                 PassoPasso = PassoPasso_t.ExitOk
 
-                                If (bxx = True) Then
+                                If (bNameWritten = True) Then
                                     retParam = "0"
                                 Else
                                     retParam = "1"
@@ -566,45 +564,45 @@ Public Class Form1
                                 Label1.Text = Language.getLangStr(selectedLanguage, 21)
                                 Application.DoEvents()
 
-                                Dim b1 As Boolean = True
+                                Dim bKeysWritten As Boolean = True
 
                                 If (dranebex.testEngineWriteDefaultFriendlyName(fwNewFlashDfuDate) = False) Then
-                                    b1 = False
+                                    bKeysWritten = False
                                 End If
 
-                                ' Indexes 650 to 670 are deleted, except 658. 650 is kept when
+                                ' Keys USR0 to USR20 are deleted, except USR8. USR0 is kept when
                                 ' DO_NOT_DELETE_KEY_0 was given.
                                 Dim keyIndexes As New List(Of UShort)
                                 If (Not doNotDeleteKey0) Then
-                                    keyIndexes.Add(650)
+                                    keyIndexes.Add(DranebexFunctions.USR0)
                                 End If
-                                keyIndexes.Add(651)
-                                keyIndexes.Add(652)
-                                keyIndexes.Add(653)
-                                keyIndexes.Add(654)
-                                keyIndexes.Add(655)
-                                keyIndexes.Add(656)
-                                keyIndexes.Add(657)
-                                keyIndexes.Add(659)
-                                keyIndexes.Add(660)
-                                keyIndexes.Add(661)
-                                keyIndexes.Add(662)
-                                keyIndexes.Add(663)
-                                keyIndexes.Add(664)
-                                keyIndexes.Add(665)
-                                keyIndexes.Add(666)
-                                keyIndexes.Add(667)
-                                keyIndexes.Add(668)
-                                keyIndexes.Add(669)
-                                keyIndexes.Add(670)
+                                keyIndexes.Add(DranebexFunctions.USR1)
+                                keyIndexes.Add(DranebexFunctions.USR2)
+                                keyIndexes.Add(DranebexFunctions.USR3)
+                                keyIndexes.Add(DranebexFunctions.USR4)
+                                keyIndexes.Add(DranebexFunctions.USR5)
+                                keyIndexes.Add(DranebexFunctions.USR6)
+                                keyIndexes.Add(DranebexFunctions.USR7)
+                                keyIndexes.Add(DranebexFunctions.USR9)
+                                keyIndexes.Add(DranebexFunctions.USR10)
+                                keyIndexes.Add(DranebexFunctions.USR11)
+                                keyIndexes.Add(DranebexFunctions.USR12)
+                                keyIndexes.Add(DranebexFunctions.USR13)
+                                keyIndexes.Add(DranebexFunctions.USR14)
+                                keyIndexes.Add(DranebexFunctions.USR15)
+                                keyIndexes.Add(DranebexFunctions.USR16)
+                                keyIndexes.Add(DranebexFunctions.USR17)
+                                keyIndexes.Add(DranebexFunctions.USR18)
+                                keyIndexes.Add(DranebexFunctions.USR19)
+                                keyIndexes.Add(DranebexFunctions.USR20)
                                 If (dranebex.testEngineDeleteKeys(keyIndexes) = False) Then
-                                    b1 = False
+                                    bKeysWritten = False
                                 End If
 
-                                ' USR6 (656) is among the keys cleared above, so the firmware date is
+                                ' USR6 is among the keys cleared above, so the firmware date is
                                 ' written after them.
                                 If (dranebex.testEngineWriteFirmwareData(fwNewFlashDfuDate) = False) Then
-                                    b1 = False
+                                    bKeysWritten = False
                                 End If
 
                                 dranebex.testEngineWriteDefaultVolumeESensibilita()
@@ -614,7 +612,7 @@ Public Class Form1
 
                                 PassoPasso = PassoPasso_t.ExitOk
 
-                                If (b1 = True) Then
+                                If (bKeysWritten = True) Then
                                     retParam = "0"
                                 Else
                                     retParam = "1"
@@ -693,10 +691,8 @@ Public Class Form1
                     ' steps succeeded.
                     If ((retValue And &H1) <> 0 Or (retValue And &H2) <> 0) Then
                         If (waitForDranebexDevice()) Then
-                            Dim result As Integer = 0
-
-                            Dim dd As UShort() = New UShort() {&HFFFF, &H7E8F, &H1F98, &H8751}
-                            result = TestEngine.psWrite(dranebex.testEngineHandle, 239, 0, dd.Length, dd)
+                            Dim featuresBlock As UShort() = New UShort() {&HFFFF, &H7E8F, &H1F98, &H8751}
+                            TestEngine.psWrite(dranebex.testEngineHandle, DranebexFunctions.PSKEY_LOCAL_SUPPORTED_FEATURES_BLOCK, 0, featuresBlock.Length, featuresBlock)
 
                             dranebex.testEngineColdReset()
                             dranebex.testEngineDisconnect()
@@ -752,7 +748,7 @@ Public Class Form1
     ''' The wait function depends on the device type: GO uses its own, every other type the DRANEBEX8
     ''' one.
     ''' </summary>
-    Private Function waitForDranebexDevice()
+    Private Function waitForDranebexDevice() As Boolean
 
         If (btType = DranebexFunctions.BtType_t.GO) Then
             Return dranebex.waitForDranebexGoDevice()
